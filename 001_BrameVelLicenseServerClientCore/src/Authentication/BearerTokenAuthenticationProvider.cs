@@ -1,0 +1,44 @@
+using System.Net.Http.Headers;
+
+namespace BrameVel.LicenseServer.Client.Core.Authentication;
+
+public class BearerTokenAuthenticationProvider : IAuthenticationProvider
+{
+    private readonly Func<CancellationToken, Task<string>> _tokenProvider;
+    private string? _cachedToken;
+    
+    public BearerTokenAuthenticationProvider(string token)
+    {
+        if (string.IsNullOrWhiteSpace(token))
+        {
+            throw new ArgumentException("Token cannot be null or empty", nameof(token));
+        }
+        
+        _cachedToken = token;
+        _tokenProvider = _ => Task.FromResult(token);
+    }
+    
+    public BearerTokenAuthenticationProvider(Func<CancellationToken, Task<string>> tokenProvider)
+    {
+        _tokenProvider = tokenProvider ?? throw new ArgumentNullException(nameof(tokenProvider));
+    }
+    
+    public async Task AuthenticateRequestAsync(HttpRequestMessage request, CancellationToken cancellationToken = default)
+    {
+        var token = await GetTokenAsync(cancellationToken);
+        request.Headers.Authorization = new AuthenticationHeaderValue("Bearer", token);
+    }
+    
+    public async Task<string> GetTokenAsync(CancellationToken cancellationToken = default)
+    {
+        // If we have a cached token, use it
+        if (_cachedToken != null)
+        {
+            return _cachedToken;
+        }
+        
+        // Otherwise, get a new token
+        _cachedToken = await _tokenProvider(cancellationToken);
+        return _cachedToken;
+    }
+}

@@ -1,0 +1,50 @@
+Imports System.ComponentModel
+Imports System.Windows
+Imports System.Windows.Markup
+Imports System.Windows.Data
+
+Namespace Converters
+Public Class LocalizeExtension
+    Inherits MarkupExtension
+    Implements INotifyPropertyChanged
+
+    Public Property Key As String
+
+    Public Sub New(key As String)
+        Me.Key = key
+
+        ' Raising PropertyChanged for Value makes the OneWay binding from ProvideValue fetch the
+        ' text again in the new language.
+        AddHandler LocalizationManager.LanguageChanged, Sub() OnPropertyChanged("Value")
+    End Sub
+
+    Public Sub New()
+        AddHandler LocalizationManager.LanguageChanged, Sub() OnPropertyChanged("Value")
+    End Sub
+
+    Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+        Dim provideValueTarget As IProvideValueTarget = TryCast(serviceProvider.GetService(GetType(IProvideValueTarget)), IProvideValueTarget)
+
+        ' On a dependency object the result is a binding to this instance's Value, so the text
+        ' follows language changes. Elsewhere the text at that moment is returned and never
+        ' updates.
+        If TypeOf provideValueTarget?.TargetObject Is DependencyObject Then
+            Return (New Binding("Value") With {.Source = Me, .Mode = BindingMode.OneWay}).ProvideValue(serviceProvider)
+        Else
+            Return Value
+        End If
+    End Function
+
+    Public ReadOnly Property Value As String
+        Get
+            Return LocalizationManager.GetString(Key)
+        End Get
+    End Property
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+    Private Sub OnPropertyChanged(propertyName As String)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
+    End Sub
+End Class
+End Namespace

@@ -1,0 +1,14 @@
+using TypeGen.Core.TypeAnnotations;
+
+namespace BrameVel.LicenseServer.Core.DTOs.Admin.Promotion
+{
+	[ExportTsEnum(OutputDir = "../com.bramevel.licenseserver.client/src/gen/models")]
+	public enum CriterionField
+	{
+		AccountType,
+		License,
+		TotalSeats,
+		AddOn,
+		Tag
+	}
+}

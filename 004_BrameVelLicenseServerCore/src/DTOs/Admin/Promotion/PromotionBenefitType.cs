@@ -1,0 +1,11 @@
+using TypeGen.Core.TypeAnnotations;
+
+namespace BrameVel.LicenseServer.Core.DTOs.Admin.Promotion
+{
+	[ExportTsEnum(OutputDir = "../com.bramevel.licenseserver.client/src/gen/models")]
+	public enum PromotionBenefitType
+	{
+		Entitlement = 0,
+		UsageExtra = 1
+	}
+}

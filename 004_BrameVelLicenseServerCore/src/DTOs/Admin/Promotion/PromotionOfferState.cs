@@ -1,0 +1,12 @@
+using TypeGen.Core.TypeAnnotations;
+
+namespace BrameVel.LicenseServer.Core.DTOs.Admin.Promotion
+{
+	[ExportTsEnum(OutputDir = "../com.bramevel.licenseserver.client/src/gen/models")]
+	public enum PromotionOfferState
+	{
+		Upcoming = 0,
+		Open = 1,
+		Closed = 2
+	}
+}

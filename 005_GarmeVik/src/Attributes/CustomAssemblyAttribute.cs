@@ -1,0 +1,17 @@
+using System;
+
+namespace GarmeVik.Attributes
+{
+    [AttributeUsage(System.AttributeTargets.Assembly, AllowMultiple = true)]
+    public class CustomAssemblyAttribute : Attribute
+    {
+        public string Name { get; }
+        public string Value { get; }
+
+        public CustomAssemblyAttribute(string name, string value)
+        {
+            Name = name;
+            Value = value;
+        }
+    }
+}

@@ -1,0 +1,12 @@
+using System;
+
+namespace GarmeVik.Attributes
+{
+    [AttributeUsage(System.AttributeTargets.Property, AllowMultiple = false, Inherited = true)]
+    public class UnusedAssemblyAttribute : Attribute
+    {
+        public UnusedAssemblyAttribute() 
+        { 
+        }
+    }
+}

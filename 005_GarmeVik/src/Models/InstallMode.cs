@@ -1,0 +1,8 @@
+namespace GarmeVik.Models
+{
+    public enum InstallMode
+    {
+        Install,
+        Update
+    }
+}
