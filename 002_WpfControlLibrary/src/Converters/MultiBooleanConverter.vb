@@ -6,8 +6,17 @@ Namespace Converters
 #Region "Enumeration"
 
 Public Enum MultiBooleanConverterOperation
+    ''' <summary>
+    ''' Performs a logical AND on all the boolean values.  All values must be true for the result to be true.
+    ''' </summary>
     AndOp
+    ''' <summary>
+    ''' Performs a logical OR on all the boolean values.  Only one value needs to be true for the result to be true.
+    ''' </summary>
     OrOp
+    ''' <summary>
+    ''' Performs an exclusive check on all the boolean values.  Exactly one value must be true for the result to be true.
+    ''' </summary>
     XOrOp
 End Enum
 
@@ -16,6 +25,7 @@ End Enum
 ''' <summary>
 ''' Combines the values of several <see cref="Boolean"/> bindings with a boolean operation.
 ''' </summary>
+<ValueConversion(GetType(IEnumerable(Of Boolean)), GetType(Boolean))>
 Public Class MultiBooleanConverter
     Implements IMultiValueConverter
 
@@ -27,6 +37,16 @@ Public Class MultiBooleanConverter
 
     ''' <summary>Gets or sets the bool operation to apply.</summary>
     Public Property Operation As MultiBooleanConverterOperation
+
+    ''' <summary>Same as Operation.</summary>
+    Public Property Op As MultiBooleanConverterOperation
+        Get
+            Return Operation
+        End Get
+        Set(value As MultiBooleanConverterOperation)
+            Operation = value
+        End Set
+    End Property
 
 #End Region
 

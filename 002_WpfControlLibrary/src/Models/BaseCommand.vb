@@ -37,6 +37,11 @@ Namespace Models
             AddHandler _viewModel.PropertyChanged, AddressOf PropertyChanged
         End Sub
 
+        Public Sub New(ByVal viewModel As TViewModel, ByVal executeAction As Action(Of TParam), ParamArray properties As String())
+            ' Without a canExecute delegate, the command can always execute.
+            Me.New(viewModel, Function(param) True, executeAction, properties)
+        End Sub
+
         Private Sub PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
             ' A null or empty property list means every property change re-queries CanExecute.
             If _properties Is Nothing OrElse _properties.Length = 0 OrElse _properties.Contains(e.PropertyName) Then RaiseEvent CanExecuteChanged(Me, EventArgs.Empty)
