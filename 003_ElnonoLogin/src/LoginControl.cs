@@ -32,6 +32,22 @@ public class LoginControl : UserControl
 	public LoginControl()
 	{
 		Content = _webView;
+		Loaded += OnLoaded;
+	}
+
+	/// <summary>The sign-in page opens as soon as the control is shown; a failure to open it ends the sign-in.</summary>
+	private async void OnLoaded(object sender, System.Windows.RoutedEventArgs e)
+	{
+		Loaded -= OnLoaded;
+		try
+		{
+			await StartLoginAsync();
+		}
+		catch (Exception ex)
+		{
+			LoginParameters.LogException(ex);
+			OnLoginStateChanged?.Invoke(this, new LoggedInEventArgs(false));
+		}
 	}
 
 	/// <summary>Opens the sign-in page; <see cref="OnLoginStateChanged"/> tells how it ended.</summary>

@@ -107,18 +107,6 @@ public class ObvitecAccountLogin
 			signedIn = e.Status;
 			window.Close();
 		};
-		window.Loaded += async (_, _) =>
-		{
-			try
-			{
-				await control.StartLoginAsync();
-			}
-			catch (Exception ex)
-			{
-				LoginParameters.LogException(ex);
-				window.Close();
-			}
-		};
 		window.ShowDialog();
 		return signedIn;
 	}
