@@ -114,8 +114,9 @@ public class ObvitecAccountLogin
 	/// <summary>Forgets the stored token.</summary>
 	public void Logout()
 	{
-		for (int part = 0; CredentialManager.ReadCredential(PartTarget(part)) != null; part++)
-			CredentialManager.DeleteCredential(PartTarget(part));
+		for (int part = 0; CredentialManager.TryDeleteCredential(PartTarget(part)); part++)
+		{
+		}
 	}
 
 	/// <summary>The name of the signed-in user, as stored with the token.</summary>
