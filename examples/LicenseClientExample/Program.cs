@@ -12,6 +12,8 @@ if (args.Length < 2)
 using var client = new LicenseServerUserClient(args[0], args[1]);
 try
 {
+    Console.WriteLine($"Server:    {await client.General.TestAsync()}");
+
     var context = await client.ContextManager.GetContextAsync();
     Console.WriteLine($"User:      {context.Name} <{context.Email}> ({context.UserId})");
     Console.WriteLine($"Account:   {context.AccountName} ({context.AccountId})");
@@ -35,6 +37,7 @@ try
 }
 catch (Exception e) when (e is LicenseServerException or HttpRequestException)
 {
-    Console.Error.WriteLine($"The licence server refused the request: {e.GetType().Name}: {e.Message}");
+    var status = e is LicenseServerException server ? server.StatusCode : (int?)((HttpRequestException)e).StatusCode;
+    Console.Error.WriteLine($"The licence server refused the request ({status}): {e.GetType().Name}: {e.Message}");
     return 1;
 }

@@ -25,7 +25,7 @@ user.AddEndpointFilter(async (context, next) =>
 });
 
 user.MapGet("General/Claims", (HttpContext http) => (List<LicenseClaim>)http.Items["claims"]!);
-user.MapMethods("General/Test", ["GET", "HEAD"], () => "OK");
+user.MapMethods("General/Test", ["GET", "HEAD"], () => Results.Json("OK"));
 
 var licensing = user.MapGroup("{accountId}/Licensing");
 licensing.MapGet("AvailableLicenses", () => Array.Empty<AvailableLicense>());
