@@ -62,7 +62,8 @@ public class LoginControl : UserControl
 		string url = _configuration.AuthorizationEndpoint
 			+ (_configuration.AuthorizationEndpoint.Contains('?') ? "&" : "?")
 			+ $"response_type=code&client_id={Uri.EscapeDataString(ClientId)}&redirect_uri={Uri.EscapeDataString(RedirectUri)}"
-			+ $"&scope={Uri.EscapeDataString(Scope)}&state={_state}&code_challenge={challenge}&code_challenge_method=S256";
+			+ $"&scope={Uri.EscapeDataString(Scope)}&state={_state}&code_challenge={challenge}&code_challenge_method=S256"
+			+ "&prompt=login"; // the service's session cookie must not sign the last account back in
 
 		if (_webView.CoreWebView2 == null)
 		{

@@ -15,9 +15,6 @@ namespace Elnono.Login;
 /// </summary>
 public class ObvitecAccountLogin
 {
-	/// <summary>The one shared instance.</summary>
-	public static ObvitecAccountLogin Ref { get; } = new();
-
 	// A generic credential holds at most 2560 bytes (1280 UTF-16 characters), so the token is
 	// kept in parts: "<target>", "<target>:1", "<target>:2", ...
 	private const int CredentialPartLength = 1200;
@@ -26,6 +23,9 @@ public class ObvitecAccountLogin
 		Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Elnono", "Login");
 
 	private static readonly string EnvironmentFile = Path.Combine(SettingsFolder, "environment.txt");
+
+	/// <summary>The one shared instance (after the fields its constructor reads).</summary>
+	public static ObvitecAccountLogin Ref { get; } = new();
 
 	private readonly WebUrls[] _urlConfigs;
 

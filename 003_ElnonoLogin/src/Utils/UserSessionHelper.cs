@@ -1,3 +1,4 @@
+using System.Diagnostics;
 using System.IO;
 using System.Runtime.InteropServices;
 using System.Security.AccessControl;
@@ -6,15 +7,15 @@ using System.Security.Principal;
 namespace Elnono.Login.Utils;
 
 /// <summary>
-/// The user signed in to the interactive (console) session, which may differ from the account
+/// The user signed in to the session the installer runs in, which may differ from the account
 /// the installer runs as when it was started elevated with other credentials.
 /// </summary>
 public static class UserSessionHelper
 {
-	/// <summary>The user of the interactive session; the process's own user when there is none.</summary>
+	/// <summary>The user of this process's session; the process's own user when there is none.</summary>
 	public static LoggedOnUser GetLoggedOnUser()
 	{
-		uint session = WTSGetActiveConsoleSessionId();
+		uint session = (uint)Process.GetCurrentProcess().SessionId;
 		string? user = QuerySession(session, WtsUserName);
 		if (string.IsNullOrEmpty(user))
 			return new LoggedOnUser(WindowsIdentity.GetCurrent().User!);
@@ -52,9 +53,6 @@ public static class UserSessionHelper
 			WTSFreeMemory(buffer);
 		}
 	}
-
-	[DllImport("kernel32.dll")]
-	private static extern uint WTSGetActiveConsoleSessionId();
 
 	[DllImport("wtsapi32.dll", CharSet = CharSet.Unicode, SetLastError = true, EntryPoint = "WTSQuerySessionInformationW")]
 	private static extern bool WTSQuerySessionInformation(IntPtr server, uint sessionId, int infoClass, out IntPtr buffer, out int bytes);
