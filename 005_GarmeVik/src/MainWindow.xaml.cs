@@ -23,6 +23,8 @@ public partial class MainWindow : Window
 
     private void Frame_OnNavigated(object sender, NavigationEventArgs e)
     {
+        // A Frame does not pass the window's Foreground on to its pages.
+        CurrentPage?.SetResourceReference(ForegroundProperty, "ForegroundBrush");
         DataContext = CurrentPage?.ViewModel;
         BottomRow.Content = CurrentPage?.BottomRowContent;
     }
