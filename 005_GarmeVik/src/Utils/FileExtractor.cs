@@ -22,11 +22,18 @@ public static class FileExtractor
 
         using var proc = new Process();
 
-        if (cancellationToken != CancellationToken.None) cancellationToken.Register(() =>
+        // WaitForExitAsync below ends the wait with OperationCanceledException; the callback only
+        // stops 7-Zip, and throws nothing into CancellationTokenSource.Cancel().
+        using var registration = cancellationToken.Register(() =>
         {
-            if (proc?.HasExited != true) proc?.Kill();
-
-            throw new OperationCanceledException();
+            try
+            {
+                if (!proc.HasExited) proc.Kill();
+            }
+            catch (InvalidOperationException)
+            {
+                // Not started yet, or already gone.
+            }
         });
 
         proc.StartInfo.FileName = Path.Combine(Path.GetTempPath(), @"7za.exe");

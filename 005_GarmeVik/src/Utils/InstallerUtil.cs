@@ -314,7 +314,8 @@ namespace GarmeVik.Utils
                 File.Copy(args.First(), oldPath);
 
                 var startupInfo = new ProcessStartInfo(oldPath);
-                foreach (var arg in Environment.GetCommandLineArgs().Skip(1).Where(s => s != "--AcceptEula"))
+                // The old installer's path, last, is left out: the restarted installer is no longer the new one.
+                foreach (var arg in args.Skip(1).SkipLast(1).Where(s => s != "--AcceptEula"))
                 {
                     startupInfo.ArgumentList.Add(arg);
                 }

@@ -109,10 +109,11 @@ namespace GarmeVik.ViewModels
             if (res == MessageBoxResult.Yes)
             {
                 _cancellationTokenSource.Cancel();
-                if (parameter is CancelEventArgs e)
-                {
-                    e.Cancel = true;
-                }
+            }
+            // The window stays open either way: on Yes to show the cancelled install, on No to go on.
+            if (parameter is CancelEventArgs e)
+            {
+                e.Cancel = true;
             }
         }
 

@@ -70,7 +70,7 @@ namespace GarmeVik.ViewModels
                                 }
                             }
                             string[] args = Environment.GetCommandLineArgs().Skip(1).ToArray();
-                            if (args.Length >= 1 && File.Exists(args[0]))
+                            if (args.Length >= 1 && File.Exists(args[^1]))
                             {
                                 await Page.Dispatcher.BeginInvoke(() =>
                                 {
