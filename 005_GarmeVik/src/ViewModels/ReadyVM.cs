@@ -39,7 +39,7 @@ namespace GarmeVik.ViewModels
                 location = InstalledAlready.GetInstalledProducts().ToArray();
             }
 
-            _installationText = string.Join(Environment.NewLine, location.Select(s => $"\t{s.Product}"));
+            _installationText += Environment.NewLine + string.Join(Environment.NewLine, location.Select(s => $"\t{s.Product}"));
             if (InstallParameters.Instance.IsOnline && !InstallParameters.Instance.AutoUpdate)
             {
                 DownloadVisibility = Visibility.Visible;
@@ -60,7 +60,7 @@ namespace GarmeVik.ViewModels
                 if (!InstallParameters.Instance.CanInstallElnono())
                     page?.NavigationService?.Navigate(new MiscPage(Translations.CannotInstallElnono, Translations.YouDoNotOwnElnono));
 
-                if (InstallParameters.Instance.AutoUpdate)
+                else if (InstallParameters.Instance.AutoUpdate)
                     page?.NavigationService?.Navigate(new InstallingPage());
             });
 #pragma warning restore CS4014

@@ -277,7 +277,7 @@ namespace GarmeVik.ViewModels
                                         _ = Page?.NavigationService?.Navigate(new MiscPage(Translations.LicensingError, string.Format(Translations.YouDoNotOwnElnono, ObvitecAccountLogin.Ref.GetUsernameFromCM())));
                                     }));
                                 }
-                                break;
+                                return;
                         }
                     }
                 }
