@@ -56,7 +56,7 @@ namespace BrameVel.LicenseServer.Client.User
             if (options.AuthenticationProvider == null)
                 throw new ArgumentException("AuthenticationProvider is required", nameof(options));
 
-            _httpClient = new HttpClient { BaseAddress = new Uri(options.BaseUrl) };
+            _httpClient = new HttpClient { BaseAddress = new Uri(options.BaseUrl), Timeout = TimeSpan.FromSeconds(options.TimeoutSeconds) };
             _disposeHttpClient = true;
 
             _contextManager = new UserContextManager(

@@ -5,6 +5,7 @@ using BrameVel.LicenseServer.Client.Core.Exceptions;
 using BrameVel.LicenseServer.Client.User;
 using BrameVel.LicenseServer.Client.User.Options;
 using BrameVel.LicenseServer.Core.DTOs;
+using BrameVel.LicenseServer.Core.DTOs.Admin.Computer;
 using BrameVel.LicenseServer.Core.REST;
 
 namespace LicenseServer.Client.Tests;
@@ -197,5 +198,7 @@ public class ClientJobsTests
         Assert.Equal($"{license}_{FakeServer.UserId}", availability.Id);
         Assert.Equal(["Cloud", "AI"], new AccountsCreatedDto { AddOnsRaw = "Cloud,AI" }.AddOns);
         Assert.Empty(new AccountsCreatedDto().AddOns);
+        var computer = new ComputerDto { Entitlements = [new ComputerEntitlementDto { LicenseName = "Pro" }] };
+        Assert.Contains("\"entitlements\":[{", JsonSerializer.Serialize(computer, new JsonSerializerOptions(JsonSerializerDefaults.Web)));
     }
 }

@@ -1,7 +1,11 @@
 using System.Net;
+using System.Net.Sockets;
+using System.Web;
 using BrameVel.LicenseServer.Client.Core.Authentication;
 using BrameVel.LicenseServer.Client.Core.Exceptions;
+using BrameVel.LicenseServer.Client.User;
 using BrameVel.LicenseServer.Client.User.Context;
+using BrameVel.LicenseServer.Client.User.Options;
 using BrameVel.LicenseServer.Core.REST;
 
 namespace LicenseServer.Client.Tests;
@@ -95,10 +99,38 @@ public class ClientRulesTests
         Assert.Equal($"?computerId={computer}&asOf=2026-01-02T03:04:05.0000000Z&licenseIds={licenses[0]}&licenseIds={licenses[1]}",
             Uri.UnescapeDataString(query));
         Assert.Empty(_server.Requests[2].Request.RequestUri!.Query);
+
+        var local = new DateTime(2026, 1, 2, 3, 4, 5, DateTimeKind.Local);
+        await client.Licensing.GetUsageAvailabilityAsync(asOf: local);
+        Assert.Equal(local.ToString("O"), HttpUtility.ParseQueryString(_server.Requests[3].Request.RequestUri!.Query)["asOf"]);
     }
 
     [Fact]
-    public async Task ATokenProviderIsAskedOnceThenItsTokenIsReused()
+    public async Task TheOptionsTimeoutEndsARequestTheServerNeverAnswers()
+    {
+        var silent = new TcpListener(IPAddress.Loopback, 0);
+        silent.Start();
+        try
+        {
+            using var client = new LicenseServerUserClient(new LicenseServerUserClientOptions
+            {
+                BaseUrl = $"http://127.0.0.1:{((IPEndPoint)silent.LocalEndpoint).Port}/",
+                AuthenticationProvider = new BearerTokenAuthenticationProvider("t"),
+                TimeoutSeconds = 1
+            });
+
+            var call = client.General.TestAsync();
+            Assert.Same(call, await Task.WhenAny(call, Task.Delay(TimeSpan.FromSeconds(20))));
+            await Assert.ThrowsAsync<TaskCanceledException>(() => call);
+        }
+        finally
+        {
+            silent.Stop();
+        }
+    }
+
+    [Fact]
+    public async Task ATokenProviderIsAskedForEachRequestSoARenewedTokenIsSent()
     {
         var asked = 0;
         var provider = new BearerTokenAuthenticationProvider(_ => Task.FromResult($"token-{++asked}"));
@@ -107,8 +139,7 @@ public class ClientRulesTests
         await client.General.TestAsync();
         await client.General.TestAsync();
 
-        Assert.Equal(1, asked);
-        Assert.All(_server.Requests, r => Assert.Equal("token-1", r.Request.Headers.Authorization!.Parameter));
+        Assert.Equal(["token-1", "token-2"], _server.Requests.Select(r => r.Request.Headers.Authorization!.Parameter));
     }
 
     [Fact]

@@ -31,14 +31,13 @@ public class BearerTokenAuthenticationProvider : IAuthenticationProvider
     
     public async Task<string> GetTokenAsync(CancellationToken cancellationToken = default)
     {
-        // If we have a cached token, use it
+        // If we have a fixed token, use it
         if (_cachedToken != null)
         {
             return _cachedToken;
         }
         
-        // Otherwise, get a new token
-        _cachedToken = await _tokenProvider(cancellationToken);
-        return _cachedToken;
+        // Otherwise, ask the provider each time, so that a renewed token replaces an expired one
+        return await _tokenProvider(cancellationToken);
     }
 }

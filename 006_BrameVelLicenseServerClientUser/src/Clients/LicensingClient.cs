@@ -53,7 +53,7 @@ namespace BrameVel.LicenseServer.Client.User.Clients
                 queryParams.Add($"computerId={computerId.Value}");
             
             if (asOf.HasValue)
-                queryParams.Add($"asOf={asOf.Value:O}");
+                queryParams.Add($"asOf={Uri.EscapeDataString(asOf.Value.ToString("O"))}");
             
             if (licenseIds != null && licenseIds.Length > 0)
             {

@@ -102,12 +102,12 @@ namespace BrameVel.LicenseServer.Client.User.Context
         {
             _logger?.LogDebug("Fetching user context from /api/user/General/Claims");
 
-            var request = new HttpRequestMessage(HttpMethod.Get, "api/user/General/Claims");
+            using var request = new HttpRequestMessage(HttpMethod.Get, "api/user/General/Claims");
             
             // Authenticate the request
             await _authenticationProvider.AuthenticateRequestAsync(request, cancellationToken);
 
-            var response = await _httpClient.SendAsync(request, cancellationToken);
+            using var response = await _httpClient.SendAsync(request, cancellationToken);
             response.EnsureSuccessStatusCode();
 
             var claims = await response.Content.ReadFromJsonAsync<LicenseClaim[]>(_jsonOptions, cancellationToken);

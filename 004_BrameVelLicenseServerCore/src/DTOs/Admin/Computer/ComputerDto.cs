@@ -21,7 +21,7 @@ namespace BrameVel.LicenseServer.Core.DTOs.Admin.Computer
 		public ComputerPinnedEntitlementDto PinnedEntitlement { get; set; }
 		public NoteDto[] Notes { get; set; } = [];
 		public ComputerComputerDataDto[] Data { get; set; } = [];
-		public ComputerEntitlementDto[] Entitlements = [];
+		public ComputerEntitlementDto[] Entitlements { get; set; } = [];
 	}
 
 	[ExportTsInterface(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/computer")]
