@@ -344,12 +344,10 @@ static class HttpExtensions
 				catch (IOException ioEx)
 				{
 					ex = ioEx;
-					// If reading fails mid-stream, log and retry
+					// If reading fails mid-stream, log it; the broken stream gives nothing more,
+					// so the caller retries with a fresh request
 					LoginParameters.LogException(ioEx);
-
-					// Wait before retrying
-					await Task.Delay(100, cancellationToken);
-					continue;
+					throw;
 				}
 				if (bytesRead == 0)
 				{
