@@ -189,8 +189,9 @@ namespace GarmeVik.Utils
             try
             {
                 // Get the current value from the registry
-                var value = Microsoft.Win32.Registry.CurrentUser
-                    .OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Themes\Personalize")?.GetValue("AppsUseLightTheme");
+                using var key = Microsoft.Win32.Registry.CurrentUser
+                    .OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Themes\Personalize");
+                var value = key?.GetValue("AppsUseLightTheme");
 
                 if (value is int intValue)
                 {

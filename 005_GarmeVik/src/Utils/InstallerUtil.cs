@@ -79,7 +79,7 @@ namespace GarmeVik.Utils
 
         public async Task Install(CancellationToken token = default)
         {
-            token.Register(async () =>
+            using var registration = token.Register(async () =>
             {
                 try
                 {
@@ -103,7 +103,10 @@ namespace GarmeVik.Utils
                 if (!DependencyChecker.Instance.IsDotNet8DesktopInstalled())
                 {
                     await InstallerStep(Translations.InstallingNET8DesktopRuntime, 0, 2);
-                    await InstallNet8Async(token);
+                    if (!await InstallNet8Async(token))
+                    {
+                        throw new Exception("Could not install .NET 8");
+                    }
                 }
                 #endregion
 
@@ -156,8 +159,15 @@ namespace GarmeVik.Utils
                     GrantFullControl(location.Location);
                 }
 
+                // Past this point a cancel no longer reports; one that came before has reported already
+                registration.Dispose();
+                token.ThrowIfCancellationRequested();
                 await InstallationComplete(true, Translations.InstallationComplete);
                 await Cleanup();
+            }
+            catch (OperationCanceledException) when (token.IsCancellationRequested)
+            {
+                // The token's registration cleans up and reports the cancellation
             }
             catch (OperationCanceledException)
             {
@@ -631,6 +641,7 @@ namespace GarmeVik.Utils
         {
             var steps = ofSteps * 5;
             var increment = 100 / steps;
+            var offset = increment * 5 * (step - 1);
             try
             {
                 var in443Name = name + "_In_443";
@@ -652,7 +663,7 @@ namespace GarmeVik.Utils
                         }
                     }
 
-                    await SubStep(Translations.ConfiguringFirewall, (increment * step));
+                    await SubStep(Translations.ConfiguringFirewall, (offset + increment));
                     if (FirewallHelper.RuleExists(out443Name))
                     {
                         try
@@ -665,7 +676,7 @@ namespace GarmeVik.Utils
                         }
                     }
 
-                    await SubStep(Translations.ConfiguringFirewall, (increment * 2 * step));
+                    await SubStep(Translations.ConfiguringFirewall, (offset + increment * 2));
                     var in80Name = name + "_In_80";
                     var out80Name = name + "_Out_80";
 
@@ -681,7 +692,7 @@ namespace GarmeVik.Utils
                         }
                     }
 
-                    await SubStep(Translations.ConfiguringFirewall, (increment * 3 * step));
+                    await SubStep(Translations.ConfiguringFirewall, (offset + increment * 3));
                     if (FirewallHelper.RuleExists(out80Name))
                     {
                         try
@@ -694,7 +705,7 @@ namespace GarmeVik.Utils
                         }
                     }
 
-                    await SubStep(Translations.ConfiguringFirewall, (increment * 4 * step));
+                    await SubStep(Translations.ConfiguringFirewall, (offset + increment * 4));
                     if (FirewallHelper.RuleExists(name))
                     {
                         try
@@ -715,7 +726,7 @@ namespace GarmeVik.Utils
                 Logger.Error(e);
             }
 
-            await SubStep(Translations.ConfiguringFirewall, (increment * 5 * step));
+            await SubStep(Translations.ConfiguringFirewall, (offset + increment * 5));
         }
 
         private async Task ConfigureElnonoFirewall(ProductLocation location)
@@ -831,7 +842,7 @@ namespace GarmeVik.Utils
                             var exe = Path.Combine(Path.GetTempPath(), "ElnonoExes", executable);
                             if (!File.Exists(exe) && executable.Required)
                             {
-                                throw new Exception(string.Format(Translations.FileNotFound, executable.FileName));
+                                throw new FileNotFoundException(string.Format(Translations.FileNotFound, executable.FileName), exe);
                             }
 
                             if (File.Exists(exe))
@@ -847,7 +858,7 @@ namespace GarmeVik.Utils
 
                             await Extraction(executable.FileName, 100);
                         }
-                        catch (Exception e)
+                        catch (Exception e) when (e is not FileNotFoundException)
                         {
                             Console.WriteLine(e);
                         }

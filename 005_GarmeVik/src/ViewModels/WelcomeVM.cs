@@ -107,7 +107,7 @@ namespace GarmeVik.ViewModels
                     {
                         if (!await DependencyChecker.Instance.CheckDependencies())
                         {
-                            Application.Current.Shutdown(-1);
+                            Application.Current.Dispatcher.Invoke(() => Application.Current.Shutdown(-1));
                             return;
                         }
                         if (InstallParameters.Instance.AutoUpdate)
@@ -165,6 +165,7 @@ namespace GarmeVik.ViewModels
                                     bitmap.StreamSource = image;
                                     bitmap.CacheOption = BitmapCacheOption.OnLoad;
                                     bitmap.EndInit();
+                                    image.Dispose();
                                     bitmap.Freeze();
 
                                     InstallParameters.Instance.InstallItems.Add(new SlideShowItem() { Image = bitmap });
@@ -181,6 +182,7 @@ namespace GarmeVik.ViewModels
                                     bitmap.StreamSource = image;
                                     bitmap.CacheOption = BitmapCacheOption.OnLoad;
                                     bitmap.EndInit();
+                                    image.Dispose();
                                     bitmap.Freeze();
 
 
