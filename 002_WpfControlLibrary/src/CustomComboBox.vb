@@ -379,8 +379,9 @@ Public Class CustomComboBox
             Return
         End If
 
+        ' A view that cannot filter, such as a table's, is left as it is.
         Dim view As ICollectionView = CollectionViewSource.GetDefaultView(Me.ItemsSource)
-        If view Is Nothing Then
+        If view Is Nothing OrElse Not view.CanFilter Then
             Return
         End If
 

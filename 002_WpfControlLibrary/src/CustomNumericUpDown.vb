@@ -12,6 +12,8 @@ Public Class CustomNumericUpDown
 
     ' Child controls resolved in OnApplyTemplate.
     Private textBoxPart As TextBox
+    ' The value before an out-of-range one, which the nested change reports as its old value.
+    Private valueBeforeClamp As Double?
 
     ' Core value
     Public Shared ReadOnly ValueProperty As DependencyProperty =
@@ -184,6 +186,7 @@ Public Class CustomNumericUpDown
             ' text and raises ValueChanged, so an out-of-range value never raises the event
             ' itself.
             If clampedValue <> newValue Then
+                numericUpDown.valueBeforeClamp = CDbl(e.OldValue)
                 numericUpDown.Value = clampedValue
             Else
                 If numericUpDown.textBoxPart IsNot Nothing Then
@@ -194,9 +197,10 @@ Public Class CustomNumericUpDown
                 ' control.
                 numericUpDown.RaiseEvent(
                     New RoutedPropertyChangedEventArgs(Of Double)(
-                        CDbl(e.OldValue),
+                        If(numericUpDown.valueBeforeClamp, CDbl(e.OldValue)),
                         newValue,
                         ValueChangedEvent))
+                numericUpDown.valueBeforeClamp = Nothing
             End If
         End If
 

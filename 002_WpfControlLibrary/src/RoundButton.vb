@@ -6,7 +6,7 @@ Public Class RoundButton
     ''' <summary>
     ''' Edge length in device-independent units, used for both Height and Width.
     ''' </summary>
-    Public Shared ReadOnly SizeProperty As DependencyProperty = DependencyProperty.Register("Size", GetType(Double), GetType(RoundButton), New PropertyMetadata(CDbl(24.0R)))
+    Public Shared ReadOnly SizeProperty As DependencyProperty = DependencyProperty.Register("Size", GetType(Double), GetType(RoundButton), New PropertyMetadata(CDbl(24.0R), AddressOf OnSizeChanged))
 
     Public Sub New()
     End Sub
@@ -21,6 +21,16 @@ Public Class RoundButton
         Me.Height = Size
         Me.Width = Size
         DynamicCornerRadius = New CornerRadius(Size / 2)
+    End Sub
+
+    ''' <summary>
+    ''' A new Size takes effect at once, not only at the next render size change.
+    ''' </summary>
+    Private Shared Sub OnSizeChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim button As RoundButton = CType(d, RoundButton)
+        button.Height = button.Size
+        button.Width = button.Size
+        button.DynamicCornerRadius = New CornerRadius(button.Size / 2)
     End Sub
 
     Public Property Size As Double

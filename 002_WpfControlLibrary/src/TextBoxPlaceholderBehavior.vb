@@ -45,9 +45,18 @@ Public NotInheritable Class TextBoxPlaceholderBehavior
         ' Only a TextBox gets the behavior; other targets keep the value and nothing else happens.
         If TypeOf d Is TextBox Then
             Dim textBox As TextBox = CType(d, TextBox)
+            ' Removed first, so a changed hint does not subscribe the handlers again.
+            RemoveHandler textBox.GotFocus, AddressOf RemovePlaceholder
+            RemoveHandler textBox.LostFocus, AddressOf ShowPlaceholder
+            RemoveHandler textBox.TextChanged, AddressOf UpdatePlaceholder
             AddHandler textBox.GotFocus, AddressOf RemovePlaceholder
             AddHandler textBox.LostFocus, AddressOf ShowPlaceholder
             AddHandler textBox.TextChanged, AddressOf UpdatePlaceholder
+            ' A hint that is showing is replaced by the new one; with the flag up, emptying Text is
+            ' ignored by the TextChanged handler.
+            If GetIsPlaceholderVisible(textBox) AndAlso textBox.Text = CStr(e.OldValue) Then
+                textBox.Text = String.Empty
+            End If
             ShowPlaceholder(textBox, Nothing)
         End If
     End Sub
@@ -68,7 +77,9 @@ Public NotInheritable Class TextBoxPlaceholderBehavior
     Private Shared Sub ShowPlaceholder(sender As Object, e As RoutedEventArgs)
 
         Dim textBox As TextBox = TryCast(sender, TextBox)
-        If textBox IsNot Nothing AndAlso String.IsNullOrEmpty(textBox.Text) Then
+        ' A focused box gets no hint, so what the user types is never merged with it; the hint
+        ' shows once the box loses focus.
+        If textBox IsNot Nothing AndAlso Not textBox.IsFocused AndAlso String.IsNullOrEmpty(textBox.Text) Then
             ' Text is set before the flag is raised. Otherwise the TextChanged handler would see
             ' non-empty text with the flag up and reset the flag while the hint is showing.
             textBox.Text = GetPlaceholderText(textBox)
@@ -82,8 +93,8 @@ Public NotInheritable Class TextBoxPlaceholderBehavior
 
         Dim textBox As TextBox = TryCast(sender, TextBox)
         If textBox IsNot Nothing Then
-            ' Typing clears the flag. Emptying the box, even while it has focus, shows the hint
-            ' again.
+            ' Typing clears the flag. Emptying the box shows the hint again, at once when it has no
+            ' focus.
             If Not String.IsNullOrEmpty(textBox.Text) AndAlso GetIsPlaceholderVisible(textBox) Then
                 SetIsPlaceholderVisible(textBox, False)
             ElseIf String.IsNullOrEmpty(textBox.Text) AndAlso Not GetIsPlaceholderVisible(textBox) Then

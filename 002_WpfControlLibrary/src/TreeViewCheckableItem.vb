@@ -19,17 +19,18 @@ Public Class TreeViewCheckableItem
     Public Property IsChecked As Boolean?
         Get
             ' A leaf returns its stored value. A node with children returns True if all are
-            ' checked, False if none, otherwise Nothing.
+            ' checked, False if none, otherwise Nothing. An indeterminate child counts as neither.
             If Me.Children.Count = 0 Then
                 Return _IsChecked
             End If
             Dim allChecked As Boolean = True
             Dim allUnChecked As Boolean = True
             For Each child In Me.Children
-                If child.IsChecked Then
+                Dim childChecked As Boolean? = child.IsChecked
+                If childChecked.GetValueOrDefault(True) Then
                     allUnChecked = False
                 End If
-                If Not child.IsChecked Then
+                If Not childChecked.GetValueOrDefault(False) Then
                     allChecked = False
                 End If
             Next
@@ -51,11 +52,13 @@ Public Class TreeViewCheckableItem
             For Each child In Me.Children
                 child.IsChecked = value
             Next
-            ' Parent is never set by this class; the tree builder must assign it for the parent to
-            ' refresh.
-            If Me.Parent IsNot Nothing Then
-                Me.Parent.NotifyPropertyChanged()
-            End If
+            ' Parent is never set by this class; the tree builder must assign it for the ancestors to
+            ' refresh. Every ancestor's derived state may change, so each one is notified.
+            Dim ancestor As TreeViewCheckableItem = Me.Parent
+            While ancestor IsNot Nothing
+                ancestor.NotifyPropertyChanged()
+                ancestor = ancestor.Parent
+            End While
             Me.NotifyPropertyChanged()
         End Set
     End Property

@@ -15,11 +15,29 @@ Public Class LocalizeExtension
 
         ' Raising PropertyChanged for Value makes the OneWay binding from ProvideValue fetch the
         ' text again in the new language.
-        AddHandler LocalizationManager.LanguageChanged, Sub() OnPropertyChanged("Value")
+        ListenToLanguageChanges(Me)
     End Sub
 
     Public Sub New()
-        AddHandler LocalizationManager.LanguageChanged, Sub() OnPropertyChanged("Value")
+        ListenToLanguageChanges(Me)
+    End Sub
+
+    ''' <summary>
+    ''' The static event holds the extension only weakly, so one whose target is gone can be
+    ''' collected; its handler then removes itself at the next language change.
+    ''' </summary>
+    Private Shared Sub ListenToLanguageChanges(extension As LocalizeExtension)
+        Dim target As New WeakReference(Of LocalizeExtension)(extension)
+        Dim handler As Action = Nothing
+        handler = Sub()
+                      Dim alive As LocalizeExtension = Nothing
+                      If target.TryGetTarget(alive) Then
+                          alive.OnPropertyChanged("Value")
+                      Else
+                          RemoveHandler LocalizationManager.LanguageChanged, handler
+                      End If
+                  End Sub
+        AddHandler LocalizationManager.LanguageChanged, handler
     End Sub
 
     Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object

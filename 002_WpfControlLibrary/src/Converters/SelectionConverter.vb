@@ -14,8 +14,8 @@ Public Class SelectionConverter
         Dim selectedValue As Object = values(2)
 
         ' A selected flag combined with a Nothing selected value falls back to the not-selected
-        ' value.
-        If isSelected AndAlso selectedValue IsNot Nothing Then
+        ' value, and so does a flag that is not a Boolean, such as an unresolved binding's.
+        If TypeOf isSelected Is Boolean AndAlso isSelected AndAlso selectedValue IsNot Nothing Then
             Return selectedValue
         Else
             Return notSelectedValue

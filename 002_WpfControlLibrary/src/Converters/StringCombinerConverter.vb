@@ -39,12 +39,13 @@ Public Class StringCombinerConverter
 
         If toSplit Is Nothing Then Return Array.Empty(Of String)()
 
-        Dim delim As String
+        ' As in Convert, a non-string parameter is ignored and ", " is kept.
+        Dim delim As String = ", "
         If parameter IsNot Nothing Then
-            delim = TryCast(parameter, String)
+            delim = If(TryCast(parameter, String), delim)
         End If
 
-        Return toSplit.Split(parameter)
+        Return toSplit.Split(delim)
     End Function
 End Class
 End Namespace

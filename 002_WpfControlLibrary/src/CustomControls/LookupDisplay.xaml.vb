@@ -89,6 +89,26 @@ Partial Public Class LookupDisplay
     End Sub
 
 #End Region
+    ''' <summary>
+    ''' A control taken out of the UI lets go of a longer-lived collection, so the collection no
+    ''' longer keeps it alive; put back, it listens again and catches up.
+    ''' </summary>
+    Private Sub OnUnloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        Dim source As INotifyCollectionChanged = TryCast(ItemsSource, INotifyCollectionChanged)
+        If source IsNot Nothing Then
+            RemoveHandler source.CollectionChanged, AddressOf OnCollectionChanged
+        End If
+    End Sub
+
+    Private Sub OnLoaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Dim source As INotifyCollectionChanged = TryCast(ItemsSource, INotifyCollectionChanged)
+        If source IsNot Nothing Then
+            RemoveHandler source.CollectionChanged, AddressOf OnCollectionChanged
+            AddHandler source.CollectionChanged, AddressOf OnCollectionChanged
+        End If
+        Refresh()
+    End Sub
+
     Private Sub OnCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
         Refresh()
     End Sub

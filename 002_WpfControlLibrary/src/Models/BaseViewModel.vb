@@ -89,24 +89,20 @@ Namespace Models
                 If _collectionHandlers.TryGetValue(field, handler) Then
                     RemoveHandler field.CollectionChanged, handler
                     _collectionHandlers.Remove(field)
+                    ' The old items lose their subscription with the collection.
+                    DetachItemHandlers(field)
                 End If
             End If
 
             If value IsNot Nothing Then
 
-                ' Items added later get the same item subscription as the items already present.
+                ' Items added later get the same item subscription as the items already present, and
+                ' removed or cleared items lose theirs: the items are subscribed afresh on each change.
+                Dim itemHandler As PropertyChangedEventHandler = Sub() OnPropertyChanged(propertyName)
                 Dim handler As NotifyCollectionChangedEventHandler = Sub(s, e)
                                                                          OnPropertyChanged(propertyName)
-                                                                         If e.NewItems IsNot Nothing Then
-                                                                             For Each item In e.NewItems
-                                                                                 Dim inpc As INotifyPropertyChanged = TryCast(item, INotifyPropertyChanged)
-                                                                                 If inpc IsNot Nothing Then
-                                                                                     AddHandler inpc.PropertyChanged, Sub()
-                                                                                                                          OnPropertyChanged(propertyName)
-                                                                                                                      End Sub
-                                                                                 End If
-                                                                             Next
-                                                                         End If
+                                                                         DetachItemHandlers(value)
+                                                                         AttachItemHandlers(value, itemHandler)
                                                                      End Sub
 
                 AddHandler value.CollectionChanged, handler
@@ -114,14 +110,7 @@ Namespace Models
                 ' Stored so that a later replacement of this collection can detach the handler.
                 _collectionHandlers(value) = handler
 
-                For Each item In value
-                    Dim inpc As INotifyPropertyChanged = TryCast(item, INotifyPropertyChanged)
-                    If inpc IsNot Nothing Then
-                        AddHandler inpc.PropertyChanged, Sub()
-                                                             OnPropertyChanged(propertyName)
-                                                         End Sub
-                    End If
-                Next
+                AttachItemHandlers(value, itemHandler)
 
             End If
 
@@ -149,6 +138,25 @@ Namespace Models
         End Function
 
         Private ReadOnly _collectionHandlers As New Dictionary(Of Object, NotifyCollectionChangedEventHandler)
+        Private ReadOnly _itemHandlers As New Dictionary(Of Object, (Handler As PropertyChangedEventHandler, Items As List(Of INotifyPropertyChanged)))
+
+        Private Sub AttachItemHandlers(collection As IEnumerable, handler As PropertyChangedEventHandler)
+            Dim items As List(Of INotifyPropertyChanged) = collection.OfType(Of INotifyPropertyChanged)().ToList()
+            For Each item In items
+                AddHandler item.PropertyChanged, handler
+            Next
+            _itemHandlers(collection) = (handler, items)
+        End Sub
+
+        Private Sub DetachItemHandlers(collection As IEnumerable)
+            Dim subscription As (Handler As PropertyChangedEventHandler, Items As List(Of INotifyPropertyChanged)) = Nothing
+            If _itemHandlers.TryGetValue(collection, subscription) Then
+                For Each item In subscription.Items
+                    RemoveHandler item.PropertyChanged, subscription.Handler
+                Next
+                _itemHandlers.Remove(collection)
+            End If
+        End Sub
 
         ''' <summary>
         ''' Subclasses assign new dictionaries to fill these. Each key is a property name and the
@@ -192,10 +200,11 @@ Namespace Models
         End Sub
 
         ''' <summary>
-        ''' An unknown property returns an empty array, never Nothing.
+        ''' An unknown property, or Nothing for the object's own errors, returns an empty array,
+        ''' never Nothing.
         ''' </summary>
         Public Function GetErrors(ByVal propertyName As String) As IEnumerable Implements INotifyDataErrorInfo.GetErrors
-            If _errors.ContainsKey(propertyName) Then
+            If propertyName IsNot Nothing AndAlso _errors.ContainsKey(propertyName) Then
                 Return _errors(propertyName)
             Else
                 Return Array.Empty(Of String)
