@@ -5,7 +5,7 @@ namespace BrameVel.LicenseServer.Client.Core.Authentication;
 public class BearerTokenAuthenticationProvider : IAuthenticationProvider
 {
     private readonly Func<CancellationToken, Task<string>> _tokenProvider;
-    private string? _cachedToken;
+    private readonly string? _fixedToken;
     
     public BearerTokenAuthenticationProvider(string token)
     {
@@ -14,7 +14,7 @@ public class BearerTokenAuthenticationProvider : IAuthenticationProvider
             throw new ArgumentException("Token cannot be null or empty", nameof(token));
         }
         
-        _cachedToken = token;
+        _fixedToken = token;
         _tokenProvider = _ => Task.FromResult(token);
     }
     
@@ -32,9 +32,9 @@ public class BearerTokenAuthenticationProvider : IAuthenticationProvider
     public async Task<string> GetTokenAsync(CancellationToken cancellationToken = default)
     {
         // If we have a fixed token, use it
-        if (_cachedToken != null)
+        if (_fixedToken != null)
         {
-            return _cachedToken;
+            return _fixedToken;
         }
         
         // Otherwise, ask the provider each time, so that a renewed token replaces an expired one
