@@ -1,44 +1,45 @@
 using System;
+using TypeGen.Core.TypeAnnotations;
 
 namespace BrameVel.LicenseServer.Core.DTOs.Admin.Promotion
 {
 	/// <summary>
 	/// Lightweight account row for the promotion enrollment panel, carrying an enrolled flag.
 	/// </summary>
-	[TypeGen.Core.TypeAnnotations.ExportTsClass(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/promotion")]
+	[ExportTsClass(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/promotion")]
 	public class PromotionAccountPickDto
 	{
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("crypto.randomUUID()")]
+		[TsDefaultValue("crypto.randomUUID()")]
 		public Guid Id { get; set; }
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("''")]
+		[TsDefaultValue("''")]
 		public string Name { get; set; } = string.Empty;
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("false")]
+		[TsDefaultValue("false")]
 		public bool IsEnrolled { get; set; }
 	}
 
 	/// <summary>
 	/// Outcome of an enroll pass: the account ids per result, plus a failure count.
 	/// </summary>
-	[TypeGen.Core.TypeAnnotations.ExportTsClass(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/promotion")]
+	[ExportTsClass(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/promotion")]
 	public class EnrollAccountsResultDto
 	{
 		public Guid[] Enrolled { get; set; } = [];
 		public Guid[] Pending { get; set; } = [];
 		public Guid[] AlreadyEnrolled { get; set; } = [];
 		public Guid[] OfferClosed { get; set; } = [];
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("0")]
+		[TsDefaultValue("0")]
 		public int Failed { get; set; }
 	}
 
 	/// <summary>
 	/// Preview of which accounts a criteria tree matches, plus the reasons each matched.
 	/// </summary>
-	[TypeGen.Core.TypeAnnotations.ExportTsClass(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/promotion")]
+	[ExportTsClass(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/promotion")]
 	public class PromotionCriteriaPreviewDto
 	{
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("0")]
+		[TsDefaultValue("0")]
 		public int AccountsChecked { get; set; }
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("0")]
+		[TsDefaultValue("0")]
 		public int MatchCount { get; set; }
 		public PromotionCriteriaMatchDto[] Matches { get; set; } = [];
 	}
@@ -46,14 +47,14 @@ namespace BrameVel.LicenseServer.Core.DTOs.Admin.Promotion
 	/// <summary>
 	/// One matched account in a criteria preview: who matched and why.
 	/// </summary>
-	[TypeGen.Core.TypeAnnotations.ExportTsClass(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/promotion")]
+	[ExportTsClass(OutputDir = "../com.bramevel.licenseserver.client/src/gen/dtos/admin/promotion")]
 	public class PromotionCriteriaMatchDto
 	{
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("crypto.randomUUID()")]
+		[TsDefaultValue("crypto.randomUUID()")]
 		public Guid Id { get; set; }
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("''")]
+		[TsDefaultValue("''")]
 		public string AccountName { get; set; } = string.Empty;
-		[TypeGen.Core.TypeAnnotations.TsDefaultValue("AccountType.Normal")]
+		[TsDefaultValue("AccountType.Normal")]
 		public Account.AccountType AccountType { get; set; }
 		public string[] Reasons { get; set; } = [];
 	}

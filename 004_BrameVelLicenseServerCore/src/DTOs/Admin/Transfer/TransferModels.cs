@@ -73,8 +73,8 @@ public class ComputerTransferValidation : ComputerTransferObject
     public string? Message { get; set; }
 
     /// <summary>
-    /// For show only, used by the forms to deteremine if the computer has an entitlement, this value is not set
-    /// in the transfer. If there is no entitlement deteremined in the options then this value is null.
+    /// For show only, used by the forms to determine if the computer has an entitlement, this value is not set
+    /// in the transfer. If there is no entitlement determined in the options then this value is null.
     /// </summary>
     public ComputerEntitlementTransferValidation? Entitlement { get; set; }
 }
