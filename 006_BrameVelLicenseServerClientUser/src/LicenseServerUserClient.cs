@@ -91,7 +91,7 @@ namespace BrameVel.LicenseServer.Client.User
         /// <param name="baseUrl">Base URL of the LicenseServer.</param>
         /// <param name="tokenProvider">Function that provides the Bearer token asynchronously.</param>
         /// <param name="logger">Optional logger.</param>
-        public LicenseServerUserClient(string baseUrl, Func<System.Threading.CancellationToken, Task<string?>> tokenProvider, ILogger? logger = null)
+        public LicenseServerUserClient(string baseUrl, Func<CancellationToken, Task<string?>> tokenProvider, ILogger? logger = null)
             : this(new LicenseServerUserClientOptions
             {
                 BaseUrl = baseUrl,

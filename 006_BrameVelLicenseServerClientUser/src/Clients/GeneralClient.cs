@@ -30,7 +30,7 @@ namespace BrameVel.LicenseServer.Client.User.Clients
         /// <returns>Array of LicenseClaim objects for the authenticated user.</returns>
         public async Task<LicenseClaim[]> GetClaimsAsync(CancellationToken cancellationToken = default)
         {
-            return await GetAsync<LicenseClaim[]>($"api/user/General/Claims", cancellationToken);
+            return await GetAsync<LicenseClaim[]>("api/user/General/Claims", cancellationToken);
         }
 
         /// <summary>
@@ -40,7 +40,7 @@ namespace BrameVel.LicenseServer.Client.User.Clients
         /// <returns>Test response message.</returns>
         public async Task<string> TestAsync(CancellationToken cancellationToken = default)
         {
-            return await GetAsync<string>($"api/user/General/Test", cancellationToken);
+            return await GetAsync<string>("api/user/General/Test", cancellationToken);
         }
     }
 }

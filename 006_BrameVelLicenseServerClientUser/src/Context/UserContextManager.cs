@@ -117,7 +117,7 @@ namespace BrameVel.LicenseServer.Client.User.Context
             }
 
 
-            var claimDict = claims.GroupBy(s => s.Type).ToDictionary(c => c.Key, c => string.Join("\r\n", c.Select(s => s.Value).Where(s => !string.IsNullOrWhiteSpace(s))) ?? string.Empty);
+            var claimDict = claims.GroupBy(s => s.Type).ToDictionary(c => c.Key, c => string.Join("\r\n", c.Select(s => s.Value).Where(s => !string.IsNullOrWhiteSpace(s))));
 
             // Extract all claims into a dictionary
             var context = new UserContext
