@@ -30,9 +30,7 @@ class HardenedHttpResponse : IDisposable
 	/// <returns></returns>
 	public async Task<TObj?> GetJsonAsync<TObj>(JsonSerializerOptions? jsonOptions = null)
 	{
-		jsonOptions ??= new()
-		{
-		};
+		jsonOptions ??= new();
 		Stream!.Position = 0;
 		return await JsonSerializer.DeserializeAsync<TObj>(Stream, jsonOptions);
 	}
@@ -44,9 +42,7 @@ class HardenedHttpResponse : IDisposable
 	/// <returns></returns>
 	public TObj? GetJson<TObj>(JsonSerializerOptions? jsonOptions = null)
 	{
-		jsonOptions ??= new()
-		{
-		};
+		jsonOptions ??= new();
 		Stream!.Position = 0;
 		return JsonSerializer.Deserialize<TObj?>(Stream, jsonOptions);
 	}
@@ -110,12 +106,12 @@ static class HttpExtensions
 		clone.Version = httpRequestMessage.Version;
 
 
-		// Clone Muliple
-		httpRequestMessage!.Options!
+		// Clone options
+		httpRequestMessage.Options
 			.ToList()
 			.ForEach(prop => clone.Options.TryAdd(prop.Key, prop.Value));
 
-		// Clone Multiple
+		// Clone headers
 		httpRequestMessage.Headers
 			.ToList()
 			.ForEach(header => clone.Headers.TryAddWithoutValidation(header.Key, header.Value));
@@ -213,8 +209,6 @@ static class HttpExtensions
 			// Delay before retry
 			if (shouldRetry)
 				await Task.Delay(delayMs, cancellationToken);
-			response = null!;
-			result = null!;
 		}
 
 		// All retries exhausted
@@ -299,9 +293,7 @@ static class HttpExtensions
 		CancellationToken cancellationToken = default,
 		JsonSerializerOptions? jsonOptions = null)
 	{
-		jsonOptions ??= new()
-		{
-		};
+		jsonOptions ??= new();
 		var json = JsonSerializer.Serialize(data,jsonOptions);
 		var content = new StringContent(json, Encoding.UTF8, "application/json");
 		try
@@ -328,9 +320,7 @@ static class HttpExtensions
 		CancellationToken cancellationToken)
 	{
 		int bytesRead = default;
-		Exception? ex;
 		byte[] buffer = new byte[bufferSize];
-		long totalBytesRead = 0;
 
 		try
 		{
@@ -343,7 +333,6 @@ static class HttpExtensions
 				}
 				catch (IOException ioEx)
 				{
-					ex = ioEx;
 					// If reading fails mid-stream, log it; the broken stream gives nothing more,
 					// so the caller retries with a fresh request
 					LoginParameters.LogException(ioEx);
@@ -357,7 +346,6 @@ static class HttpExtensions
 
 				// Write the chunk
 				await destination.WriteAsync(buffer.AsMemory(0, bytesRead), cancellationToken);
-				totalBytesRead += bytesRead;
 			}
 		}
 		catch (Exception chunkEx)

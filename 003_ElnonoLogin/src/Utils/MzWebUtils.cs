@@ -198,7 +198,6 @@ class FlexTokenHandler : DelegatingHandler
 	}
 	public FlexTokenHandler(HttpClientHandler handler) : base(handler)
 	{
-		InnerHandler = handler;
 	}
 	protected override async Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken cancellationToken)
 	{
