@@ -27,9 +27,7 @@ Public Class CustomButton
     ''' </summary>
     Protected Overrides Sub OnRenderSizeChanged(ByVal sizeInfo As SizeChangedInfo)
         MyBase.OnRenderSizeChanged(sizeInfo)
-        Dim height As Double = sizeInfo.NewSize.Height
-        Dim value = New CornerRadius(15)
-        DynamicCornerRadius = value
+        DynamicCornerRadius = New CornerRadius(15)
     End Sub
 
     Public Shared ReadOnly HoverBackgroundProperty As DependencyProperty = DependencyProperty.Register("HoverBackground", GetType(Brush), GetType(CustomButton), New PropertyMetadata(Brushes.Transparent))

@@ -76,9 +76,7 @@ Public Class CustomComboBox
     ''' </summary>
     Protected Overrides Sub OnRenderSizeChanged(ByVal sizeInfo As SizeChangedInfo)
         MyBase.OnRenderSizeChanged(sizeInfo)
-        Dim height As Double = sizeInfo.NewSize.Height
-        Dim value = New CornerRadius(height / 2)
-        DynamicCornerRadius = value
+        DynamicCornerRadius = New CornerRadius(sizeInfo.NewSize.Height / 2)
     End Sub
 
 

@@ -40,8 +40,7 @@ Public Class CustomDatePicker
     Protected Overrides Sub OnRenderSizeChanged(ByVal sizeInfo As SizeChangedInfo)
         MyBase.OnRenderSizeChanged(sizeInfo)
         Dim height As Double = sizeInfo.NewSize.Height
-        Dim value = New CornerRadius(height / 2)
-        DynamicCornerRadius = value
+        DynamicCornerRadius = New CornerRadius(height / 2)
         If height > 30 Then
             DynamicCornerRadius = New CornerRadius(15)
         End If

@@ -4,7 +4,7 @@ Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input
 
 'Does not follow typical WPF MVVM pattern for a custom control.
-'Control will update it's own value and the Value DP, with no way to set those values externally.
+'Control will update its own value and the Value DP, with no way to set those values externally.
 'To keep control in sync with external values the viewmodel must update the DP and Value (updating value automatically updates DP and vice versa)
 'This seems counter intuitive, but has been done this way so that the numeric inc/dec buttons can run without running code on the ViewModel
 Public Class CustomNumericUpDown
@@ -117,7 +117,7 @@ Public Class CustomNumericUpDown
         End Set
     End Property
 
-    ' Rounding modes / formatting (optional, playing with these)
+    ' Formatting
     Public Shared ReadOnly DecimalPlacesProperty As DependencyProperty =
         DependencyProperty.Register(
             "DecimalPlaces",

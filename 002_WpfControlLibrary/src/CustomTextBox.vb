@@ -195,15 +195,15 @@ Public Class CustomTextBox
     End Function
 
     ' Update template properties whenever the control is resized
-    Protected Overrides Sub OnRenderSizeChanged(sizeInfo As System.Windows.SizeChangedInfo)
+    Protected Overrides Sub OnRenderSizeChanged(sizeInfo As SizeChangedInfo)
         MyBase.OnRenderSizeChanged(sizeInfo)
 
         ' Keep the corner radius up-to-date.
-        Dim Height = sizeInfo.NewSize.Height
+        Dim height = sizeInfo.NewSize.Height
         ' The radius is half the height, capped at 15 above a height of 30. For example, height 24
         ' gives 12 and height 40 gives 15.
-        DynamicCornerRadius = New CornerRadius(Height / 2)
-        If Height > 30 Then
+        DynamicCornerRadius = New CornerRadius(height / 2)
+        If height > 30 Then
             DynamicCornerRadius = New CornerRadius(15)
         End If
     End Sub

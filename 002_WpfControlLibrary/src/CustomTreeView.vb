@@ -28,10 +28,10 @@ Public Class CustomTreeView
     ' Depth of nested scroll-to-selection suppressions. While it is above zero, the
     ' RequestBringIntoView class handler drops scroll requests from selected items.
     ' Each suppression is released one dispatcher tick later, at Background priority.
-    Private SuppressScrollToSelectionDepth As Integer = 0
+    Private _suppressScrollToSelectionDepth As Integer
 
     ' Hook both of these so we catch focus moving into the tree.
-    Protected Overrides Sub OnIsKeyboardFocusWithinChanged(e As System.Windows.DependencyPropertyChangedEventArgs)
+    Protected Overrides Sub OnIsKeyboardFocusWithinChanged(e As DependencyPropertyChangedEventArgs)
         ' Suppression is raised before the base handler runs, so any bring-into-view the base
         ' triggers for the selected item is already blocked.
         If CBool(e.NewValue) Then SuppressScrollToSelection()
@@ -49,11 +49,11 @@ Public Class CustomTreeView
         ' The handler only blocks selected items, so with nothing selected there is nothing to
         ' suppress.
         If SelectedItem Is Nothing Then Return
-        SuppressScrollToSelectionDepth += 1
+        _suppressScrollToSelectionDepth += 1
         Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background,
                                Sub()
                                    ' Math.Max keeps the depth from going below zero.
-                                   SuppressScrollToSelectionDepth = Math.Max(0, SuppressScrollToSelectionDepth - 1)
+                                   _suppressScrollToSelectionDepth = Math.Max(0, _suppressScrollToSelectionDepth - 1)
                                End Sub)
     End Sub
 
@@ -72,11 +72,11 @@ Public Class CustomTreeView
     End Sub
 
     Private Shared Sub OnTreeViewItemRequestBringIntoView(sender As Object, e As RequestBringIntoViewEventArgs)
-        Dim Item = TryCast(sender, TreeViewItem)
+        Dim item = TryCast(sender, TreeViewItem)
         ' Only selected items are blocked. Other items still scroll into view normally.
-        If Item Is Nothing OrElse Not Item.IsSelected Then Return
-        Dim ownerTree = TryCast(FindOwnerTreeView(Item), CustomTreeView)
-        If ownerTree IsNot Nothing AndAlso ownerTree.SuppressScrollToSelectionDepth > 0 Then
+        If item Is Nothing OrElse Not item.IsSelected Then Return
+        Dim ownerTree = TryCast(FindOwnerTreeView(item), CustomTreeView)
+        If ownerTree IsNot Nothing AndAlso ownerTree._suppressScrollToSelectionDepth > 0 Then
             e.Handled = True
         End If
     End Sub
@@ -84,10 +84,10 @@ Public Class CustomTreeView
     ''' <summary>
     ''' Returns the nearest TreeView ancestor, so for nested trees this is the innermost one.
     ''' </summary>
-    Private Shared Function FindOwnerTreeView(Item As TreeViewItem) As TreeView
-        If Item Is Nothing Then Return Nothing
+    Private Shared Function FindOwnerTreeView(item As TreeViewItem) As TreeView
+        If item Is Nothing Then Return Nothing
         ' VisualTreeHelper walks the templated visual tree up to the owning TreeView.
-        Dim node As DependencyObject = VisualTreeHelper.GetParent(Item)
+        Dim node As DependencyObject = VisualTreeHelper.GetParent(item)
         While node IsNot Nothing
             Dim tv = TryCast(node, TreeView)
             If tv IsNot Nothing Then Return tv

@@ -6,17 +6,9 @@ Imports System.Windows.Controls
 Public Class MenuItemContainerStyleSelector
     Inherits StyleSelector
 
-    Private _MenuItemStyle As Style
     Public Property MenuItemStyle As Style
-        Get
-            Return _MenuItemStyle
-        End Get
-        Set(ByVal value As Style)
-            _MenuItemStyle = value
-        End Set
-    End Property
 
-    Public Overrides Function SelectStyle(ByVal item As Object, ByVal container As System.Windows.DependencyObject) As Style
+    Public Overrides Function SelectStyle(ByVal item As Object, ByVal container As DependencyObject) As Style
         ' Returning Nothing leaves a separator with its default style, so MenuItemStyle is never
         ' applied to a Separator container.
         If TypeOf container Is Separator Then

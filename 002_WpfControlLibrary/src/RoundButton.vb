@@ -6,7 +6,7 @@ Public Class RoundButton
     ''' <summary>
     ''' Edge length in device-independent units, used for both Height and Width.
     ''' </summary>
-    Public Shared ReadOnly SizeProperty As DependencyProperty = DependencyProperty.Register("Size", GetType(Double), GetType(RoundButton), New PropertyMetadata(CDbl(24.0R), AddressOf OnSizeChanged))
+    Public Shared ReadOnly SizeProperty As DependencyProperty = DependencyProperty.Register("Size", GetType(Double), GetType(RoundButton), New PropertyMetadata(24.0R, AddressOf OnSizeChanged))
 
     Public Sub New()
     End Sub

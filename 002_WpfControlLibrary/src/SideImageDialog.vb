@@ -48,7 +48,7 @@ Public Class SideImageDialog
         If closeButton IsNot Nothing Then AddHandler closeButton.Click, Sub() Me.Close()
     End Sub
 
-    ' Allow dragging the window by it's toolbar area
+    ' Allow dragging the window by its toolbar area
     Protected Overrides Sub OnMouseLeftButtonDown(e As MouseButtonEventArgs)
         MyBase.OnMouseLeftButtonDown(e)
         ' DragMove throws unless the left button is pressed. Controls that handle the press

@@ -67,15 +67,7 @@ Public Class TreeViewCheckableItem
     Public Property IsExpanded As Boolean
 
     Public Property Value As String
-    Private _Tag As Object
     Public Property Tag As Object
-        Get
-            Return _Tag
-        End Get
-        Set(value As Object)
-            _Tag = value
-        End Set
-    End Property
 
     Public Parent As TreeViewCheckableItem
 

@@ -8,8 +8,7 @@ Public Class FirstNotNullConverter
     Public Function Convert(values As Object(), targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
         ' A Nothing array gives Nothing. An unresolved binding arrives as
         ' DependencyProperty.UnsetValue, which is not Nothing and can be picked.
-        Dim returnValue As Object = If(values Is Nothing, Nothing, values.FirstOrDefault(Function(v) v IsNot Nothing))
-        Return If(returnValue, Nothing)
+        Return If(values Is Nothing, Nothing, values.FirstOrDefault(Function(v) v IsNot Nothing))
     End Function
 
     Public Function ConvertBack(value As Object, targetTypes As Type(), parameter As Object, culture As CultureInfo) As Object() Implements IMultiValueConverter.ConvertBack

@@ -50,7 +50,7 @@ Public Class InvertBooleanConverter
         DefaultValue = True
     End Sub
 
-    ''' <summary>Gets or sets the default value tu return when binding has no value.</summary>
+    ''' <summary>Gets or sets the default value to return when binding has no value.</summary>
     Public Property DefaultValue As Boolean
 End Class
 End Namespace

@@ -14,11 +14,10 @@ Public Module LocalizationManager
 
     Public Sub ChangeCulture(cultureCode As String)
 
-        ' Changer the current thread's UI culture
+        ' Change the current thread's UI culture
         Dim culture As New CultureInfo(cultureCode)
 
         ' Change digits
-        culture = culture.Clone()
         ' The number format is cloned and given the digits 0 to 9 as native digits; the culture's
         ' other number settings stay as they are.
         Dim format As NumberFormatInfo = culture.NumberFormat.Clone()
@@ -39,7 +38,7 @@ Public Module LocalizationManager
 
         ' A missing key shows the key itself rather than an empty text.
         If value Is Nothing Then
-            Return String.Format("{0}", key)
+            Return key
         End If
 
         Return value

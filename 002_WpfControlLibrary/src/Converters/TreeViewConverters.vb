@@ -54,7 +54,7 @@ Public Class TreeViewFirstItemConverter
 
         If container Is Nothing Then
             Return False
-        ElseIf Not TypeOf ItemsControl.ItemsControlFromItemContainer(item) Is TreeView Then
+        ElseIf Not TypeOf container Is TreeView Then
             Return False
         End If
 

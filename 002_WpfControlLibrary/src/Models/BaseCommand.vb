@@ -60,7 +60,7 @@ Namespace Models
         Public Sub InvalidateCanExecute()
             ' This raises CommandManager.RequerySuggested, not this command's CanExecuteChanged,
             ' which is only raised from PropertyChanged.
-            System.Windows.Input.CommandManager.InvalidateRequerySuggested()
+            CommandManager.InvalidateRequerySuggested()
         End Sub
 
         Private Function GetParam(parameter As Object) As TParam
