@@ -124,11 +124,11 @@ namespace GarmeVik.Utils
 
                 NeedCancel();
                 #endregion
-                var mzDirs = CreateDirectories().ToList();
+                var productLocations = CreateDirectories().ToList();
                 #region Install binaries from our installer parts
 
                 await InstallerStep(Translations.InstallingFiles, 0, 3);
-                await InstallAndValidateBinariesAsync(mzDirs, token);
+                await InstallAndValidateBinariesAsync(productLocations, token);
 
                 NeedCancel();
 
@@ -136,25 +136,25 @@ namespace GarmeVik.Utils
 
                 #region Install data from our installer parts
 
-                await InstallData(mzDirs, token);
+                await InstallData(productLocations, token);
 
                 #endregion
 
                 #region Install Help from our installer parts
 
                 NeedCancel();
-                await InstallHelp(mzDirs, token);
+                await InstallHelp(productLocations, token);
 
                 #endregion
 
                 #region Do post installation steps
 
                 NeedCancel();
-                await PostInstall(mzDirs, token);
+                await PostInstall(productLocations, token);
 
                 #endregion
 
-                foreach (var location in mzDirs)
+                foreach (var location in productLocations)
                 {
                     GrantFullControl(location.Location);
                 }
@@ -392,8 +392,7 @@ namespace GarmeVik.Utils
 
         private async Task<bool> CheckPaperlessShopOpen(string location)
         {
-            var location1 = Path.Combine(location, "ElnonoAssemblyCutlistApp.exe");
-            return await CheckFileOpen(location1);
+            return await CheckFileOpen(Path.Combine(location, "ElnonoAssemblyCutlistApp.exe"));
         }
 
         private async Task<bool> CheckElnonoOpen(string location)
@@ -409,9 +408,7 @@ namespace GarmeVik.Utils
 
         private async Task<bool> CheckCNCOperatorOpen(string location)
         {
-            var openSomething = await CheckFileOpen(Path.Combine(location, "Optimize.exe"));
-
-            return openSomething;
+            return await CheckFileOpen(Path.Combine(location, "Optimize.exe"));
         }
 
         private async Task<bool> CheckFileOpen(string file)
@@ -441,9 +438,9 @@ namespace GarmeVik.Utils
                 throw new OperationCanceledException();
         }
 
-        private async Task PostInstall(IEnumerable<ProductLocation> mzDirs, CancellationToken token)
+        private async Task PostInstall(IEnumerable<ProductLocation> productLocations, CancellationToken token)
         {
-            foreach (var dir in mzDirs)
+            foreach (var dir in productLocations)
             {
                 NeedCancel();
                 await InstallerStep(Translations.PostInstallationSteps, 0, 3);
@@ -489,41 +486,41 @@ namespace GarmeVik.Utils
                             await SubStep(Translations.UpgradingStateDatFile, 20);
                             if (!new[] { "US", "CA", "UM" }.Contains(InstallParameters.Instance.SelectedCountry))
                             {
-                                stateFile[5] = false.ToString();
+                                stateFile[StateUtil.V8Lines.IS_INCHES] = false.ToString();
                             }
 
-                            if (string.IsNullOrWhiteSpace(stateFile[22]))
+                            if (string.IsNullOrWhiteSpace(stateFile[StateUtil.V8Lines.COUNTRY]))
                             {
-                                stateFile[22] = InstallParameters.Instance.SelectedCountry;
+                                stateFile[StateUtil.V8Lines.COUNTRY] = InstallParameters.Instance.SelectedCountry;
                             }
 
                             await SubStep(Translations.UpgradingStateDatFile, 40);
 
-                            var darkModeString = stateFile[23];
+                            var darkModeString = stateFile[StateUtil.V8Lines.USE_DARK_MODE];
                             var darkModeSelected = InstallParameters.Instance.IsDarkMode;
                             if (string.IsNullOrWhiteSpace(darkModeString) ||
                                 !bool.TryParse(darkModeString, out var darkModeValue) ||
                                 darkModeValue != darkModeSelected)
                             {
-                                stateFile[23] = darkModeSelected.ToString();
+                                stateFile[StateUtil.V8Lines.USE_DARK_MODE] = darkModeSelected.ToString();
                             }
 
                             await SubStep(Translations.UpgradingStateDatFile, 60);
 
-                            var language = stateFile[24];
+                            var language = stateFile[StateUtil.V8Lines.CULTURE];
                             var selectedLanguage = InstallParameters.Instance.SelectedLanguage;
                             if (string.IsNullOrWhiteSpace(language) || selectedLanguage != language)
                             {
-                                stateFile[24] = selectedLanguage ?? "en-US";
+                                stateFile[StateUtil.V8Lines.CULTURE] = selectedLanguage ?? "en-US";
                             }
 
                             await SubStep(Translations.UpgradingStateDatFile, 80);
-                            if (string.IsNullOrWhiteSpace(stateFile[25]))
+                            if (string.IsNullOrWhiteSpace(stateFile[StateUtil.V8Lines.AUTO_MAXIMIZE]))
                             {
-                                stateFile[25] = false.ToString();
+                                stateFile[StateUtil.V8Lines.AUTO_MAXIMIZE] = false.ToString();
                             }
 
-                            if (stateFile[1] == "Your Company Name")
+                            if (stateFile[StateUtil.V8Lines.COMPANY_NAME] == "Your Company Name")
                             {
                                 var accessToken = await ObvitecAccountLogin.Ref.GetToken();
                                 using var userClient =
@@ -534,12 +531,12 @@ namespace GarmeVik.Utils
                                     .Claims.FirstOrDefault(s => s.Key == "int_account_name");
                                 if (companyName.Key != default)
                                 {
-                                    stateFile[1] = companyName.Value;
+                                    stateFile[StateUtil.V8Lines.COMPANY_NAME] = companyName.Value;
                                 }
                             }
 
                             await SubStep(Translations.UpgradingStateDatFile, 99);
-                            stateFile[0] = "8";
+                            stateFile[StateUtil.V8Lines.VERSION] = "8";
                             File.WriteAllLines(filePath, stateFile);
                             await SubStep(Translations.UpgradingStateDatFile, 100);
                             await SubStep(Translations.BackingUpStateDatFile, 0);
@@ -636,7 +633,7 @@ namespace GarmeVik.Utils
             }
         }
 
-        private async Task CongfigureFirewallRule(string name, string exe, string description, int step,
+        private async Task ConfigureFirewallRule(string name, string exe, string description, int step,
             int ofSteps)
         {
             var steps = ofSteps * 5;
@@ -732,10 +729,10 @@ namespace GarmeVik.Utils
         private async Task ConfigureElnonoFirewall(ProductLocation location)
         {
             await SubStep(Translations.ConfiguringFirewall, 0);
-            await CongfigureFirewallRule("Elnono",
+            await ConfigureFirewallRule("Elnono",
                 Path.Combine(location.Location, "Elnono.exe"),
                 "Elnono", 1, 2);
-            await CongfigureFirewallRule("Optimizer",
+            await ConfigureFirewallRule("Optimizer",
                 Path.Combine(location.Location, "Optimize.exe"),
                 "Elnono Optimizer", 2, 2);
         }
@@ -743,7 +740,7 @@ namespace GarmeVik.Utils
         private async Task ConfigurePaperlessShopFirewall(ProductLocation location)
         {
             await SubStep(Translations.ConfiguringFirewall, 0);
-            await CongfigureFirewallRule("PaperlessShop",
+            await ConfigureFirewallRule("PaperlessShop",
                 Path.Combine(location.Location, "ElnonoAssemblyCutlistApp.exe"),
                 "Elnono Paperless Shop", 1, 1);
         }
@@ -751,13 +748,13 @@ namespace GarmeVik.Utils
         private async Task ConfigureOperatorFirewall(ProductLocation location)
         {
             await SubStep(Translations.ConfiguringFirewall, 0);
-            await CongfigureFirewallRule("CNCOperator",
+            await ConfigureFirewallRule("CNCOperator",
                 Path.Combine(location.Location, "Optimize.exe"),
                 "Elnono CNC Operator", 1, 1);
             await SubStep(Translations.ConfiguringFirewall, 100);
         }
 
-        private async Task InstallHelp(IEnumerable<ProductLocation> mzDirs, CancellationToken token)
+        private async Task InstallHelp(IEnumerable<ProductLocation> productLocations, CancellationToken token)
         {
             await InstallerStep(Translations.InstallingHelpDocs, 2, 3);
             var pg = new Progress<ExtractionProgress>(async e =>
@@ -771,7 +768,7 @@ namespace GarmeVik.Utils
                     // ignored
                 }
             });
-            foreach (var location in mzDirs)
+            foreach (var location in productLocations)
             {
                 NeedCancel();
                 await FileExtractor.ExtractFileAsync(Path.Combine(Path.GetTempPath(), "ElnonoHelp.7z"),
@@ -780,7 +777,7 @@ namespace GarmeVik.Utils
             }
         }
 
-        private async Task InstallData(IEnumerable<ProductLocation> mzDirs, CancellationToken token)
+        private async Task InstallData(IEnumerable<ProductLocation> productLocations, CancellationToken token)
         {
             var pg = new Progress<ExtractionProgress>(async e =>
             {
@@ -794,7 +791,7 @@ namespace GarmeVik.Utils
                 }
             });
             await InstallerStep(Translations.InstallingData, 3, 3);
-            foreach (var location in mzDirs)
+            foreach (var location in productLocations)
             {
                 if (location is { Product: Product.Elnono, InstallMode: InstallMode.Install })
                 {
@@ -809,7 +806,7 @@ namespace GarmeVik.Utils
             }
         }
 
-        private async Task InstallBinariesAsync(IEnumerable<ProductLocation> mzDirs, CancellationToken token)
+        private async Task InstallBinariesAsync(IEnumerable<ProductLocation> productLocations, CancellationToken token)
         {
             try
             {
@@ -830,7 +827,7 @@ namespace GarmeVik.Utils
                 NeedCancel();
                 await InstallerStep(Translations.InstallingBinaries, 1, 3);
 
-                foreach (var dir in mzDirs)
+                foreach (var dir in productLocations)
                 {
                     NeedCancel();
                     foreach (var executable in GetExes(dir))
@@ -896,16 +893,16 @@ namespace GarmeVik.Utils
         /// A damaged download is re-fetched (online installs only) and the whole install re-verified,
         /// up to <see cref="MaxRedownloadAttempts"/> times, before the installer gives up on the file.
         /// </summary>
-        private async Task InstallAndValidateBinariesAsync(List<ProductLocation> mzDirs, CancellationToken token)
+        private async Task InstallAndValidateBinariesAsync(List<ProductLocation> productLocations, CancellationToken token)
         {
             var attempt = 0;
             while (true)
             {
-                await InstallBinariesAsync(mzDirs, token);
+                await InstallBinariesAsync(productLocations, token);
                 NeedCancel();
 
                 await InstallerStep(Translations.ValidatingInstalledFiles, attempt, MaxRedownloadAttempts);
-                var mismatches = await ValidateInstalledBinariesAsync(mzDirs, token);
+                var mismatches = await ValidateInstalledBinariesAsync(productLocations, token);
                 if (mismatches.Count == 0)
                 {
                     Logger.Info("Hash validation passed after {Redownloads} re-download round(s).", attempt);
@@ -953,13 +950,13 @@ namespace GarmeVik.Utils
         /// missing counts as a mismatch.
         /// </summary>
         private async Task<IReadOnlyList<HashMismatch>> ValidateInstalledBinariesAsync(
-            IEnumerable<ProductLocation> mzDirs, CancellationToken token)
+            IEnumerable<ProductLocation> productLocations, CancellationToken token)
         {
             var mismatches = new List<HashMismatch>();
 
             // Executables live in the install folder itself; System\ travels in its own archive.
             var exeManifest = ReadHashManifest(Path.Combine(Path.GetTempPath(), "ElnonoExes", HashManifestFileName));
-            foreach (var dir in mzDirs)
+            foreach (var dir in productLocations)
             {
                 NeedCancel();
                 if (exeManifest != null)
@@ -1101,7 +1098,7 @@ namespace GarmeVik.Utils
             }
         }
 
-        private void ShotgunPlugin(string rbsFile, string rootPath, IProgress<ExtractionProgress> pg,
+        private void InstallSketchupPluginInVersionFolders(string rbsFile, string rootPath, IProgress<ExtractionProgress> pg,
             int currentProgress)
         {
             var sketchUpDir = Path.Combine(rootPath, "Sketchup");
@@ -1151,13 +1148,13 @@ namespace GarmeVik.Utils
                 return;
             }
 
-            ShotgunPlugin(rbsFile,
+            InstallSketchupPluginInVersionFolders(rbsFile,
                 Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), pg, 0);
             pg.Report(new ExtractionProgress(25, Translations.InstallingSketchupPlugin));
-            ShotgunPlugin(rbsFile,
+            InstallSketchupPluginInVersionFolders(rbsFile,
                 Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), pg, 25);
             pg.Report(new ExtractionProgress(50, Translations.InstallingSketchupPlugin));
-            ShotgunPlugin(rbsFile,
+            InstallSketchupPluginInVersionFolders(rbsFile,
                 Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), pg, 50);
             pg.Report(new ExtractionProgress(75, Translations.InstallingSketchupPlugin));
             InstallSketchup8Plugin(rbsFile, pg, 75);
