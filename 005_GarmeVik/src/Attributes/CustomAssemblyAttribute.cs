@@ -2,7 +2,7 @@ using System;
 
 namespace GarmeVik.Attributes
 {
-    [AttributeUsage(System.AttributeTargets.Assembly, AllowMultiple = true)]
+    [AttributeUsage(AttributeTargets.Assembly, AllowMultiple = true)]
     public class CustomAssemblyAttribute : Attribute
     {
         public string Name { get; }

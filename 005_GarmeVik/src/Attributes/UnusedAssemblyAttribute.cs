@@ -2,7 +2,7 @@ using System;
 
 namespace GarmeVik.Attributes
 {
-    [AttributeUsage(System.AttributeTargets.Property, AllowMultiple = false, Inherited = true)]
+    [AttributeUsage(AttributeTargets.Property, AllowMultiple = false, Inherited = true)]
     public class UnusedAssemblyAttribute : Attribute
     {
         public UnusedAssemblyAttribute() 

@@ -26,16 +26,14 @@ public class BaseCommand<TViewModel, TParam> : ICommand
     }
     private readonly Func<TParam, bool> _canExecuteAction;
     private readonly Action<TParam> _executeAction;
-    private bool _canExecute(TParam parameter) => _canExecuteAction(parameter);
-    private void _execute(TParam parameter) => _executeAction(parameter);
 
     public bool CanExecute(object parameter)
     {
-        return _canExecute((TParam)parameter);
+        return _canExecuteAction((TParam)parameter);
     }
 
     public void Execute(object parameter)
     {
-        _execute((TParam)parameter);
+        _executeAction((TParam)parameter);
     }
 }

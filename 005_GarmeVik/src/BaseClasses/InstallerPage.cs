@@ -19,11 +19,7 @@ public class InstallerPage<T> : InstallerPage
         var vm = new T() { Page = this };
         base.ViewModel = vm;
         DataContext = ViewModel;
-        Loaded += (s, e) =>
-        {
-            if (BottomRowContent is FrameworkElement fe)
-                fe.DataContext = ViewModel;
-        };
+        Loaded += OnLoaded;
     }
 
     private void OnLoaded(object s, RoutedEventArgs e)

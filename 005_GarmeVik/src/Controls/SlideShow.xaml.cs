@@ -120,7 +120,7 @@ public partial class SlideShow : UserControl, INotifyPropertyChanged
         }
         var index = (Array.IndexOf(currentList, CurrentItem) - 1);
         _currentIndex = index < 0 ? currentList.Length - 1 : index;
-        ApplyAnimation();
+        ShowItemAtCurrentIndex();
     }
     private void GoForward(object sender, RoutedEventArgs e)
     {
@@ -136,9 +136,9 @@ public partial class SlideShow : UserControl, INotifyPropertyChanged
             return;
         }
         _currentIndex = (Array.IndexOf(currentList, CurrentItem) + 1) % currentList.Length;
-        ApplyAnimation();
+        ShowItemAtCurrentIndex();
     }
-    private void ApplyAnimation()
+    private void ShowItemAtCurrentIndex()
     {
         if (SlideShowItems?.Count() > _currentIndex && _currentIndex >= 0)
             CurrentItem = SlideShowItems.ElementAt(_currentIndex);

@@ -33,7 +33,7 @@ public partial class LoginPage : InstallerPage<LoginVM>
 
     
 
-    private void LoginControl_OnOnLoginStateChanged(object sender, LoggedInEventArgs e)
+    private void LoginControl_OnLoginStateChanged(object sender, LoggedInEventArgs e)
     {
         ViewModel.LoggedInCommand.Execute(e.Status);
     }

@@ -48,14 +48,14 @@ namespace GarmeVik.Utils
         public static void SetGroup(string name)
         {
             var escapedName = name == null ? null : Regex.Replace(name, "['\u2018\u2019\u201A\u201B]", "$0$0");
-            var regExpressions =
+            var psScript =
                 "$Rule = Get-NetFirewallRule -DisplayName '" +
                 escapedName +
                 "'; $Rule.Group = 'Elnono'; $Rule | Set-NetFirewallRule;";
             var processStartInfo = new ProcessStartInfo
             {
                 FileName = "powershell.exe", Arguments = "-NoProfile -WindowStyle Hidden -EncodedCommand " +
-                                                         Convert.ToBase64String(Encoding.Unicode.GetBytes(regExpressions)),
+                                                         Convert.ToBase64String(Encoding.Unicode.GetBytes(psScript)),
                 UseShellExecute = true, Verb = "runas"
             };
             try

@@ -26,8 +26,6 @@ namespace GarmeVik.Utils
     {
         private string? _selectedLanguage;
 
-        private bool _isOnline = true;
-
         public static readonly InstallParameters Instance = new();
 
         public bool IsFreshInstall { get; set; } = true;
@@ -52,11 +50,7 @@ namespace GarmeVik.Utils
         public List<SlideShowItem> InstallItems { get; set; } = new ();
         public const string LicenseServerUrl = "https://license-server.example/";
 
-        public bool IsOnline
-        {
-            get => _isOnline;
-            set => _isOnline = value;
-        }
+        public bool IsOnline { get; set; } = true;
 
         public string SelectedCountry { get; set; } = null!;
 
@@ -75,14 +69,14 @@ namespace GarmeVik.Utils
 
         private string GetCurrentCultureLanguage()
         {
-            var displayName = Language.Languages.FirstOrDefault(s => s.Culture == CultureInfo.CurrentUICulture.TwoLetterISOLanguageName);
+            var language = Language.Languages.FirstOrDefault(s => s.Culture == CultureInfo.CurrentUICulture.TwoLetterISOLanguageName);
 
-            if (displayName == null)
+            if (language == null)
             {
-                displayName = Language.Languages.First(s => s.Culture == "en");
+                language = Language.Languages.First(s => s.Culture == "en");
             }
 
-            return displayName.Culture;
+            return language.Culture;
         }
 
 
@@ -100,16 +94,15 @@ namespace GarmeVik.Utils
             }
             else
             {
-                IEnumerable<ProductLocation> freshInstallProducts = new List<ProductLocation>
+                products = new List<ProductLocation>
                 {
                   new (Product.Elnono, @"C:\Elnono", InstallMode.Install )
                 };
-                products = freshInstallProducts;
             }
 
             Products = products;
 
-            if (app != null!)
+            if (app != null)
                 SetDarkMode(app);
 
             UpdateItems = GetUpdateItems().ToList();
@@ -189,7 +182,7 @@ namespace GarmeVik.Utils
             try
             {
                 // Get the current value from the registry
-                using var key = Microsoft.Win32.Registry.CurrentUser
+                using var key = Registry.CurrentUser
                     .OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Themes\Personalize");
                 var value = key?.GetValue("AppsUseLightTheme");
 
@@ -209,8 +202,7 @@ namespace GarmeVik.Utils
 
         public void SetDarkMode(Application app)
         {
-            string themePath;
-            themePath = Instance.IsDarkMode ? "Themes/Dark/Dark.Theme.xaml" : "Themes/Light/Light.Theme.xaml";
+            var themePath = Instance.IsDarkMode ? "Themes/Dark/Dark.Theme.xaml" : "Themes/Light/Light.Theme.xaml";
 
             var themeUri = new Uri($"pack://application:,,,/WpfControlLibrary;component/{themePath}", UriKind.Absolute);
             var newThemeDictionary = new ResourceDictionary { Source = themeUri };

@@ -21,7 +21,7 @@ namespace GarmeVik.Utils
             }
             else
             {
-                if (!File.Exists(System.IO.Path.Combine(fallbackPath, exe)))
+                if (!File.Exists(Path.Combine(fallbackPath, exe)))
                     return null;
 
                 return fallbackPath;

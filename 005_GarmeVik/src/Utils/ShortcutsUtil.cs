@@ -27,11 +27,11 @@ namespace GarmeVik.Utils
             string shortcutDesktop = Path.Combine(desktopPath, name + ".lnk");
             string shortcutCommon = Path.Combine(commonStartMenuPath, name + ".lnk");
 
-            if (System.IO.File.Exists(shortcutDesktop))
+            if (File.Exists(shortcutDesktop))
             {
                 File.Delete(shortcutDesktop);
             }
-            if (System.IO.File.Exists(shortcutCommon))
+            if (File.Exists(shortcutCommon))
             {
                 File.Delete(shortcutCommon);
             }

@@ -31,7 +31,7 @@ namespace GarmeVik.ViewModels
 
         protected override void ExecuteCancel(object parameter)
         {
-            System.Environment.Exit(-1);
+            Environment.Exit(-1);
         }
 
       

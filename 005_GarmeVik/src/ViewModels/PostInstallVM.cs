@@ -53,10 +53,6 @@ namespace GarmeVik.ViewModels
                 }
                 _message = $"{_productInstalledMessage} {(count == 1 ? "has" : "have")} been successfully {(InstallParameters.Instance.Products.Any(s => s is { InstallMode: InstallMode.Install }) ? "installed:" : "updated:")}";
                 _versionText = InstallParameters.Instance.AvailableProductVersion;
-                if (count == 1)
-                {
-                    _successVis = Visibility.Visible;
-                }
                 return Translations.ThankYouForChoosingElnono;
             }
             else

@@ -27,19 +27,19 @@ namespace GarmeVik.ViewModels
             _nextVisible = Visibility.Visible;
             _previousVisible = Visibility.Visible;
 
-            ProductLocation[] location;
+            ProductLocation[] products;
             if (InstallParameters.Instance.Products.Any(s => s.InstallMode == InstallMode.Install))
             {
                 _installationText = Translations.Installing2;
-                location = InstallParameters.Instance.Products.ToArray();
+                products = InstallParameters.Instance.Products.ToArray();
             }
             else
             {
                 _installationText = Translations.Updating2;
-                location = InstalledAlready.GetInstalledProducts().ToArray();
+                products = InstalledAlready.GetInstalledProducts().ToArray();
             }
 
-            _installationText += Environment.NewLine + string.Join(Environment.NewLine, location.Select(s => $"\t{s.Product}"));
+            _installationText += Environment.NewLine + string.Join(Environment.NewLine, products.Select(s => $"\t{s.Product}"));
             if (InstallParameters.Instance.IsOnline && !InstallParameters.Instance.AutoUpdate)
             {
                 DownloadVisibility = Visibility.Visible;
@@ -51,7 +51,7 @@ namespace GarmeVik.ViewModels
                 SelectOtherProducts = Visibility.Visible;
         }
 
-        protected override void OnPageLoaded(BaseClasses.InstallerPage page)
+        protected override void OnPageLoaded(InstallerPage page)
         {
 #pragma warning disable CS4014
             Application.Current.Dispatcher.BeginInvoke(async () =>

@@ -43,7 +43,7 @@ namespace GarmeVik.ViewModels
             {
                 try
                 {
-                    Task<bool> logic = LogFunctionAsync(async () =>
+                    Task<bool> offlineCheck = LogFunctionAsync(async () =>
                     {
                         if (!await DependencyChecker.Instance.CheckIfOnline())
                         {
@@ -53,7 +53,7 @@ namespace GarmeVik.ViewModels
                         return false;
                     }, Translations.CheckInternetConnection);
 
-                    if (await logic)
+                    if (await offlineCheck)
                     {
                         return;
                     }
@@ -147,12 +147,12 @@ namespace GarmeVik.ViewModels
                     }
                     await using(var utils = new WebUtils())
                     {
-                        var imagesTask = utils.GetSlideshowImages(InstallMode.Install);
-                        var updatesTask = utils.GetSlideshowImages(InstallMode.Update);
-                        Task.WaitAll(imagesTask, updatesTask);
+                        var installImagesTask = utils.GetSlideshowImages(InstallMode.Install);
+                        var updateImagesTask = utils.GetSlideshowImages(InstallMode.Update);
+                        Task.WaitAll(installImagesTask, updateImagesTask);
 
-                        installImages = imagesTask.Result;
-                        updateImages = updatesTask.Result;
+                        installImages = installImagesTask.Result;
+                        updateImages = updateImagesTask.Result;
                         await Page.Dispatcher.InvokeAsync(() =>
                         {
                             if (installImages?.Any() is true)
@@ -228,7 +228,7 @@ namespace GarmeVik.ViewModels
                 {
                     if (!await ObvitecAccountLogin.Ref.Login())
                     {
-                        if (System.Windows.MessageBox.Show(Translations.YouMustLoginToUseThisInstallerTryAgain, Translations.LicensingError, MessageBoxButton.YesNo) is MessageBoxResult.No)
+                        if (MessageBox.Show(Translations.YouMustLoginToUseThisInstallerTryAgain, Translations.LicensingError, MessageBoxButton.YesNo) is MessageBoxResult.No)
                         {
                             Environment.Exit(-1);
                         }
@@ -350,7 +350,7 @@ namespace GarmeVik.ViewModels
                 extraText.AppendLine($"Profile:\r\n{profileClaim.Value}");
             }
 
-            extraText.AppendLine($"Installer Version:      {Assembly.GetExecutingAssembly().GetName().Version.ToString()}");
+            extraText.AppendLine($"Installer Version:      {Assembly.GetExecutingAssembly().GetName().Version}");
 
             Email message = new Email()
             {
