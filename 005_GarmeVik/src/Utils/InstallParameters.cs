@@ -26,6 +26,8 @@ namespace GarmeVik.Utils
     {
         private string? _selectedLanguage;
 
+        private bool _isOnline = true;
+
         public static readonly InstallParameters Instance = new();
 
         public bool IsFreshInstall { get; set; } = true;
@@ -50,7 +52,11 @@ namespace GarmeVik.Utils
         public List<SlideShowItem> InstallItems { get; set; } = new ();
         public const string LicenseServerUrl = "https://license-server.example/";
 
-        public bool IsOnline { get; set; } = true;
+        public bool IsOnline
+        {
+            get => _isOnline;
+            set => _isOnline = value;
+        }
 
         public string SelectedCountry { get; set; } = null!;
 

@@ -51,7 +51,7 @@ namespace GarmeVik.ViewModels
                 SelectOtherProducts = Visibility.Visible;
         }
 
-        protected override void OnPageLoaded(InstallerPage page)
+        protected override void OnPageLoaded(BaseClasses.InstallerPage page)
         {
 #pragma warning disable CS4014
             Application.Current.Dispatcher.BeginInvoke(async () =>

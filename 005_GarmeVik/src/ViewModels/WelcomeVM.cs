@@ -228,7 +228,7 @@ namespace GarmeVik.ViewModels
                 {
                     if (!await ObvitecAccountLogin.Ref.Login())
                     {
-                        if (MessageBox.Show(Translations.YouMustLoginToUseThisInstallerTryAgain, Translations.LicensingError, MessageBoxButton.YesNo) is MessageBoxResult.No)
+                        if (System.Windows.MessageBox.Show(Translations.YouMustLoginToUseThisInstallerTryAgain, Translations.LicensingError, MessageBoxButton.YesNo) is MessageBoxResult.No)
                         {
                             Environment.Exit(-1);
                         }
